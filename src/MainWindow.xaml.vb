@@ -275,14 +275,18 @@ Public Class MainWindow
                 pi.Arguments = "-jar """ & Me.WorkingDirectory & "\apktool.jar"" if """ & Me.WorkingDirectory & "\LiquidRom\system\framework\framework-res.apk"""
                 apkp = Process.Start(pi)
                 s = apkp.StandardOutput
+                s.ReadToEnd()
                 ' Waits so the decoded files exist before the next step. Only exceptions fail
                 ' this step, not apktool's exit code. A decode that produced nothing shows up
                 ' later as missing files.
                 apkp.WaitForExit()
+                apkp.Dispose()
                 pi.Arguments = "-jar """ & Me.WorkingDirectory & "\apktool.jar"" d """ & Me.WorkingDirectory & "\LiquidRom\system\framework\services.jar"""
                 apkp = Process.Start(pi)
                 s = apkp.StandardOutput
+                s.ReadToEnd()
                 apkp.WaitForExit()
+                apkp.Dispose()
             Catch ex As Exception
                 Me.ProgressWindow.CurrentStepFailed("Error while decompiling LiquidRom's services.jar", ex.Message)
                 Throw New ConversionUnfinishedException
@@ -302,11 +306,15 @@ Public Class MainWindow
                 pi.Arguments = "-jar """ & Me.WorkingDirectory & "\apktool.jar"" if """ & Me.WorkingDirectory & "\n1rom\system\framework\framework-res.apk"""
                 apkp = Process.Start(pi)
                 s = apkp.StandardOutput
+                s.ReadToEnd()
                 apkp.WaitForExit()
+                apkp.Dispose()
                 pi.Arguments = "-jar """ & Me.WorkingDirectory & "\apktool.jar"" d """ & Me.WorkingDirectory & "\n1rom\system\framework\services.jar"""
                 apkp = Process.Start(pi)
                 s = apkp.StandardOutput
+                s.ReadToEnd()
                 apkp.WaitForExit()
+                apkp.Dispose()
             Catch ex As Exception
                 Me.ProgressWindow.CurrentStepFailed("Error while decompiling N1's services.jar", ex.Message)
                 Throw New ConversionUnfinishedException
@@ -383,8 +391,10 @@ Public Class MainWindow
                 pi.Arguments = "-jar """ & Me.WorkingDirectory & "\apktool.jar"" b """ & Me.WorkingDirectory & "\n1rom\system\framework\services.jar.out"" """ & Me.WorkingDirectory & "\n1rom\system\framework\services.jar"""
                 apkp = Process.Start(pi)
                 s = apkp.StandardOutput
-                apkp.WaitForExit()
                 Dim output As String = s.ReadToEnd
+                apkp.WaitForExit()
+                If apkp.ExitCode <> 0 Then Throw New Exception("apktool exited with code " & apkp.ExitCode)
+                apkp.Dispose()
             Catch ex As Exception
                 Me.ProgressWindow.CurrentStepFailed("Error while Rebuilding service.jar", ex.Message)
                 Throw New ConversionUnfinishedException
@@ -558,7 +568,10 @@ Public Class MainWindow
                     pi.Arguments = "-jar signapk.jar testkey.x509.pem testkey.pk8 unsigned.zip """ & Me.OutputFile & """"
                     apkp = Process.Start(pi)
                     s = apkp.StandardOutput
+                    s.ReadToEnd()
                     apkp.WaitForExit()
+                    If apkp.ExitCode <> 0 Then Throw New Exception("signapk exited with code " & apkp.ExitCode)
+                    apkp.Dispose()
                     Me.ProgressWindow.FinishCurrentStep()
                 Catch ex As Exception
                     Me.ProgressWindow.CurrentStepFailed("Error while signing ROM file. May be caused by missing write permissions or not enough free space on disk", ex.Message)
