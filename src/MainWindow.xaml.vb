@@ -391,7 +391,7 @@ Public Class MainWindow
                 pi.Arguments = "-jar """ & Me.WorkingDirectory & "\apktool.jar"" b """ & Me.WorkingDirectory & "\n1rom\system\framework\services.jar.out"" """ & Me.WorkingDirectory & "\n1rom\system\framework\services.jar"""
                 apkp = Process.Start(pi)
                 s = apkp.StandardOutput
-                Dim output As String = s.ReadToEnd
+                s.ReadToEnd()
                 apkp.WaitForExit()
                 If apkp.ExitCode <> 0 Then Throw New Exception("apktool exited with code " & apkp.ExitCode)
                 apkp.Dispose()
