@@ -125,7 +125,6 @@ Public Class MainWindow
         End Set
     End Property
 
-    Private _IsReady As Boolean
     ''' <summary>
     ''' False while any of the three paths is blank, or while two of them are the same text.
     ''' This keeps the output from being written over one of the input ROMs.
